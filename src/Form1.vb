@@ -1,11 +1,12 @@
 ''' <summary>
-''' Every Declare here has no Ansi, Unicode or Auto modifier, so strings cross to the library as
-''' ANSI text. ByRef String parameters let the library hand back a new value, which is copied into
-''' the variable after the call.
+''' A Declare with a ByRef String parameter has the Unicode modifier, so its strings cross to the
+''' library as Unicode text; every other Declare has no modifier, and its strings cross as ANSI
+''' text. ByRef String parameters let the library hand back a new value, which is copied into the
+''' variable after the call.
 ''' </summary>
 Public Class Form1
 
-    Private Declare Function Testa Lib "dms_nfse" ( _
+    Private Declare Unicode Function Testa Lib "dms_nfse" ( _
                                  ByVal parametro1 As Integer, _
                                  ByVal parametro2 As String, _
                                  ByRef parametro3 As Integer, _
@@ -120,7 +121,7 @@ Public Class Form1
     ''' Sucesso is text, NumeroLote identifies the lot for ConsultarLote, and Erros and Alertas give
     ''' the sizes of the lists read by ErrosRetorno and AlertasRetorno.
     ''' </summary>
-    Private Declare Function EnviarDeclaracao Lib "dms_nfse" _
+    Private Declare Unicode Function EnviarDeclaracao Lib "dms_nfse" _
                                     ( _
                                              ByVal DocAssinatura As String, _
                                              ByRef Assincrono As String, _
@@ -137,7 +138,7 @@ Public Class Form1
     ''' ErroItem is a zero-based position below the Erros count from the last send or lot query. The
     ''' remaining arguments are outputs filled for that entry.
     ''' </summary>
-    Private Declare Function ErrosRetorno Lib "dms_nfse" _
+    Private Declare Unicode Function ErrosRetorno Lib "dms_nfse" _
                                     ( _
                                              ByVal ErroItem As Integer, _
                                              ByRef CodErro As Integer, _
@@ -152,7 +153,7 @@ Public Class Form1
     ''' <summary>
     ''' Same layout as ErrosRetorno, but for alerts. The position must stay below the Alertas count.
     ''' </summary>
-    Private Declare Function AlertasRetorno Lib "dms_nfse" _
+    Private Declare Unicode Function AlertasRetorno Lib "dms_nfse" _
                                     ( _
                                              ByVal ErroItem As Integer, _
                                              ByRef Codigo As Integer, _
@@ -168,7 +169,7 @@ Public Class Form1
     ''' RetornoItem is a zero-based position below QtdNotasProcessadas. Each entry pairs the issued
     ''' invoice number with the receipt it came from.
     ''' </summary>
-    Private Declare Function NfseRetorno Lib "dms_nfse" _
+    Private Declare Unicode Function NfseRetorno Lib "dms_nfse" _
                                     ( _
                                              ByVal RetornoItem As Integer, _
                                              ByRef InscricaoPrestador As String, _
@@ -185,7 +186,7 @@ Public Class Form1
     ''' EnviarDeclaracao. Both are ByRef Integer, so swapping them at a call still compiles and
     ''' silently exchanges the two counts.
     ''' </summary>
-    Private Declare Function ConsultarLote Lib "dms_nfse" _
+    Private Declare Unicode Function ConsultarLote Lib "dms_nfse" _
                                     ( _
                                              ByVal CodCidade As Integer, _
                                              ByVal CPFCNPJRemetente As String, _
@@ -204,7 +205,7 @@ Public Class Form1
     ''' Reads one invoice of the lot last queried with ConsultarLote. NrItem is zero-based and below
     ''' its QtdNotasProcessadas.
     ''' </summary>
-    Private Declare Function ConsultarNFSeLote Lib "dms_nfse" _
+    Private Declare Unicode Function ConsultarNFSeLote Lib "dms_nfse" _
                                     ( _
                                              ByVal NrItem As Integer, _
                                              ByRef InscricaoPrestador As String, _
@@ -239,7 +240,7 @@ Public Class Form1
     ''' queried note back into a new receipt has to convert it. Deducoes and Itens return the sizes
     ''' of the sub-lists read by DecucaoNotaConsultarNotas and ItemNotaConsultarNotas.
     ''' </summary>
-    Private Declare Function NotaConsultarNotas Lib "dms_nfse" _
+    Private Declare Unicode Function NotaConsultarNotas Lib "dms_nfse" _
                                     ( _
                                              ByVal PosNotaConsulta As Integer, _
                                              ByRef NumeroNota As Integer, _
@@ -298,7 +299,7 @@ Public Class Form1
                                              ByRef Itens As Integer _
                                     ) As Integer
 
-    Private Declare Function NotaConsultarNotas3 Lib "dms_nfse" _
+    Private Declare Unicode Function NotaConsultarNotas3 Lib "dms_nfse" _
                                     ( _
                                              ByVal PosNotaConsulta As Integer, _
                                              ByRef NumeroNota As Integer, _
@@ -361,7 +362,7 @@ Public Class Form1
     ''' Takes two zero-based positions, the note from the last ConsultarNotas call and the deduction
     ''' within that note.
     ''' </summary>
-    Private Declare Function DecucaoNotaConsultarNotas Lib "dms_nfse" _
+    Private Declare Unicode Function DecucaoNotaConsultarNotas Lib "dms_nfse" _
                                     ( _
                                              ByVal PosNotaConsulta As Integer, _
                                              ByVal PosDeducaoNotaConsulta As Integer, _
@@ -378,7 +379,7 @@ Public Class Form1
     ''' Takes the note position from the last ConsultarNotas call and an item position below that
     ''' note's Itens count.
     ''' </summary>
-    Private Declare Function ItemNotaConsultarNotas Lib "dms_nfse" _
+    Private Declare Unicode Function ItemNotaConsultarNotas Lib "dms_nfse" _
                                     ( _
                                              ByVal PosNotaConsulta As Integer, _
                                              ByVal PosItemNotaConsulta As Integer, _
