@@ -301,13 +301,18 @@ int RPSRemessa(const char *InscricaoMunicipalPrestador, const char *RazaoSocialP
     return OK;
 }
 
+/* Items and deductions belong to the last receipt of the open batch. */
+static int sem_rps(void)
+{
+    return !lote ? SEM_REMESSA : !rps_aberto ? SEM_RPS : OK;
+}
+
 int RPSItem(const char *DiscriminacaoServico, double Quantidade, double ValorUnitario, double ValorTotal)
 {
     FILE *f = lote;
-    if (!f)
-        return SEM_REMESSA;
-    if (!rps_aberto)
-        return SEM_RPS;
+    int r = sem_rps();
+    if (r != OK)
+        return r;
     fputs("<Item>", f);
     S(DiscriminacaoServico) D(Quantidade) D(ValorUnitario) D(ValorTotal)
     fputs("</Item>", f);
@@ -319,10 +324,9 @@ int RPSDeducao(const char *DeducaoPor, const char *TipoDeducao, const char *CPFC
                double ValorDeduzir)
 {
     FILE *f = lote;
-    if (!f)
-        return SEM_REMESSA;
-    if (!rps_aberto)
-        return SEM_RPS;
+    int r = sem_rps();
+    if (r != OK)
+        return r;
     fputs("<Deducao>", f);
     S(DeducaoPor) S(TipoDeducao) S(CPFCNPJReferencia) I(NumeroNFReferencia)
     D(ValorTotalReferencia) D(PercentualDeduzir) D(ValorDeduzir)
