@@ -176,8 +176,15 @@ static int enviar(FILE *f, char **xml, const char *raiz, const char *esperado)
     return r;
 }
 
-#define PEDIDO(raiz) char *xml; size_t t; FILE *f = open_memstream(&xml, &t); \
-    fputs("<?xml version=\"1.0\" encoding=\"UTF-8\"?>\n<" raiz ">", f);
+/* Starts a request document with its root element raiz, written into *xml. */
+static FILE *abrir(char **xml, size_t *t, const char *raiz)
+{
+    FILE *f = open_memstream(xml, t);
+    fprintf(f, "<?xml version=\"1.0\" encoding=\"UTF-8\"?>\n<%s>", raiz);
+    return f;
+}
+
+#define PEDIDO(raiz) char *xml; size_t t; FILE *f = abrir(&xml, &t, raiz);
 
 /* The index of the record of kind tipo at zero-based position pos, counted from the record at
  * inicio up to the next one of kind fim (NULL: to the end); -1 when there is none. */
@@ -257,9 +264,8 @@ int CriarRemessa(int CodCidade, const char *CPFCNPJRemetente, const char *RazaoS
         fclose(lote);
         free(remessa);
     }
-    FILE *f = lote = open_memstream(&remessa, &tamanho);
+    FILE *f = lote = abrir(&remessa, &tamanho, "EnviarDeclaracao");
     rps_aberto = 0;
-    fputs("<?xml version=\"1.0\" encoding=\"UTF-8\"?>\n<EnviarDeclaracao>", f);
     I(CodCidade) S(CPFCNPJRemetente) S(RazaoSocialRemetente)
     return OK;
 }
