@@ -700,16 +700,16 @@ Public Class Form1
                     TipoDeducao = "Despesas com Materiais"
                     CPFCNPJReferencia = "22333444000155"
                     ' The literals fill the parameters in order: NumeroNFReferencia gets 48,
-                    ' ValorTotalReferencia gets 100.0, PercentualDeduzir gets 0.0 and ValorDeduzir
-                    ' gets 5.0. The last three are all Double, so reordering them compiles without
+                    ' ValorTotalReferencia gets 100.0, PercentualDeduzir gets 5.0 and ValorDeduzir
+                    ' gets 0.0. The last three are all Double, so reordering them compiles without
                     ' any warning.
                     Resposta = RPSDeducao(DeducaoPor, _
                                             TipoDeducao, _
                                             CPFCNPJReferencia, _
                                             48, _
                                             100.0, _
-                                            0.0, _
-                                            5.0)
+                                            5.0, _
+                                            0.0)
                     If Resposta <> 0 Then
                         MsgBox("Erro na dedução da RPS, Descrição do Erro  " & ErroRetorno(Resposta))
                         Exit Sub

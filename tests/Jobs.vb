@@ -33,7 +33,7 @@ Public Class Jobs
         Dim xml = XElement.Load(xmls.GetFiles("Remessa-*.xml").Single().FullName)
         Assert.Equal("20", xml.<RPS>.<NumeroRPS>.Value)
         Assert.Equal("160", xml.<RPS>.<Item>.<ValorTotal>.Value)
-        Assert.Equal("5", xml.<RPS>.<Deducao>.<ValorDeduzir>.Value)
+        Assert.Equal("5", xml.<RPS>.<Deducao>.<PercentualDeduzir>.Value)
     End Sub
 
     <Fact>

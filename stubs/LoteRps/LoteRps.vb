@@ -72,7 +72,8 @@ Module LoteRps
     ''' <summary>
     ''' Processes a lot when it arrives, whatever its Assincrono flag says, and stores it. Each
     ''' receipt becomes an invoice with its provider's next number, unless that provider already
-    ''' converted a receipt of that number.
+    ''' converted a receipt of that number. A deduction by percentage deducts that percentage of its
+    ''' reference value.
     ''' </summary>
     Private Function ReceberLote(ByVal pedido As XElement) As String
         Dim inicio = DateTime.Now
@@ -100,12 +101,16 @@ Module LoteRps
             Next
             Dim nota = convertidas.Select(Function(r) CInt(r.@NumeroNota)).DefaultIfEmpty(0).Max() + 1
             Dim convertida = New XElement(rps)
+            For Each deducao In convertida.<Deducao>.Where(Function(d) d.<DeducaoPor>.Value = "Percentual")
+                deducao.<ValorDeduzir>.Value = (Numero(deducao.<ValorTotalReferencia>.Value) * _
+                                                Numero(deducao.<PercentualDeduzir>.Value) / 100).ToString(Invariante)
+            Next
             convertida.@NumeroNota = nota
             convertida.@CodigoVerificacao = CodigoVerificacao(prestador, nota, rps.<SerieRPS>.Value, _
                                                               rps.<NumeroRPS>.Value, rps.<DataEmissaoRPS>.Value)
             lote.Add(convertida)
             servicos += Soma(rps.<Item>.<ValorTotal>)
-            deducoes += Soma(rps.<Deducao>.<ValorDeduzir>)
+            deducoes += Soma(convertida.<Deducao>.<ValorDeduzir>)
         Next
         lote.Add(New XAttribute("ValorTotalServicos", servicos), New XAttribute("ValorTotalDeducoes", deducoes), _
                  New XAttribute("TempoProcessamento", (DateTime.Now - inicio).ToString("c", Invariante)))
