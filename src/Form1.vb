@@ -482,10 +482,7 @@ Public Class Form1
         Dim ValorDeduzir As Double
         Dim i As Integer
 
-        Dim Argumento1 As String
-        Dim Argumento2 As String
-        Dim Argumento3 As String
-        Dim Argumento4 As String
+        Dim DocAssinatura As String
 
         Dim Erros As Integer
         Dim Alertas As Integer
@@ -515,7 +512,6 @@ Public Class Form1
         Dim ValorTotalServicos As Double
         Dim ValorTotalDeducoes As Double
         Dim sAssincrono As String
-        Dim sNumeroLote As Integer
 
 
         varsRPS_HTTPSURL = "http://localhost:8080/WsNFe2/LoteRps.jws"
@@ -721,22 +717,20 @@ Public Class Form1
 
         Next
 
-        ' This fills DocAssinatura and is sent empty.
-        Argumento2 = ""
+        ' DocAssinatura is sent empty.
+        DocAssinatura = ""
         'Assincrono  - Retorno Imediato ou assincrono ?
         'Sim para assincrono
         'Não para retorno imediato, se estiver desligado.
-        Argumento1 = "S"
+        sAssincrono = "S"
         ' This receives the Sucesso text, so any value set here is replaced by the call.
-        Argumento4 = ""
-        ' Argument position decides the meaning here, not the variable name. Argumento2 fills
-        ' DocAssinatura and goes empty, Argumento1 fills Assincrono, and Argumento4 takes the
-        ' Sucesso text written back by the library. The lot number, processed count, totals, error
-        ' count and alert count all come back through the remaining ByRef arguments.
-        Resposta = EnviarDeclaracao(Argumento2 _
-                                    , Argumento1 _
-                                    , Argumento4 _
-                                    , sNumeroLote _
+        Sucesso = ""
+        ' The Sucesso text, lot number, processed count, totals, error count and alert count all
+        ' come back through the ByRef arguments.
+        Resposta = EnviarDeclaracao(DocAssinatura _
+                                    , sAssincrono _
+                                    , Sucesso _
+                                    , NumeroLote _
                                     , QtdNotasProcessadas _
                                     , ValorTotalServicos _
                                     , ValorTotalDeducoes _
@@ -748,8 +742,8 @@ Public Class Form1
         End If
 
         ' The lot number reported here is the one to pass as NumeroLote to ConsultarLote later.
-        MsgBox("Sucesso " & Argumento4 & _
-                "  Lote Gerado  " & sNumeroLote & _
+        MsgBox("Sucesso " & Sucesso & _
+                "  Lote Gerado  " & NumeroLote & _
                 "  Notas Processadas  " & QtdNotasProcessadas & _
                 " Erros  " & Erros)
 
