@@ -487,8 +487,8 @@ Public Class Form1
         Dim Erros As Integer
         Dim Alertas As Integer
         Dim CodErro As Integer
-        Dim OrgErro As String
-        Dim InsErro As String
+        Dim Descricao As String
+        Dim InscricaoPrestador As String
 
         Dim NumeroNFe As Integer
         Dim CodigoVerificacao As String
@@ -753,11 +753,10 @@ Public Class Form1
             ' Result positions are zero-based. With Erros = 3 the valid positions are 0, 1 and 2.
             ' This loop reuses i, which earlier counted receipts from 1.
             For i = 0 To Erros - 1
-                ' Positional outputs: the description lands in OrgErro and the provider
-                ' registration in InsErro. Only entries the library returns with status 0 are
-                ' shown. Failing lookups are skipped without a message.
-                If ErrosRetorno(i, CodErro, OrgErro, InsErro, SerieRPS, NumeroRPS, DataEmissaoRPS, RazaoSocialPrestador) = 0 Then
-                    MsgBox("Erro RPS " & NumeroRPS & " - Cod. Erro =" & CodErro & " Descricao " & OrgErro)
+                ' Only entries the library returns with status 0 are shown. Failing lookups are
+                ' skipped without a message.
+                If ErrosRetorno(i, CodErro, Descricao, InscricaoPrestador, SerieRPS, NumeroRPS, DataEmissaoRPS, RazaoSocialPrestador) = 0 Then
+                    MsgBox("Erro RPS " & NumeroRPS & " - Cod. Erro =" & CodErro & " Descricao " & Descricao)
                 End If
             Next
         End If
@@ -766,10 +765,9 @@ Public Class Form1
             ' This reads each issued invoice by zero-based position. QtdNotasProcessadas = 2 reads
             ' positions 0 and 1.
             For i = 0 To QtdNotasProcessadas - 1
-                ' InsErro receives the provider registration here, and earlier values in NumeroRPS
-                ' and DataEmissaoRPS are overwritten by this call.
+                ' Earlier values in NumeroRPS and DataEmissaoRPS are overwritten by this call.
                 Resposta = NfseRetorno(i, _
-                                        InsErro, _
+                                        InscricaoPrestador, _
                                         NumeroNFe, _
                                         CodigoVerificacao, _
                                         RazaoSocialPrestador, _
@@ -817,8 +815,8 @@ Public Class Form1
         Dim i As Integer
 
         Dim CodErro As Integer
-        Dim OrgErro As String
-        Dim InsErro As String
+        Dim Descricao As String
+        Dim InscricaoPrestador As String
         Dim Alertas As Integer
 
         Dim varsRPS_HTTPSURL As String
@@ -866,16 +864,16 @@ Public Class Form1
             For i = 0 To Erros - 1
                 ' The string outputs are cleared before each lookup so a field the library does
                 ' not set is not carried over from the previous error.
-                OrgErro = ""
-                InsErro = ""
+                Descricao = ""
+                InscricaoPrestador = ""
                 SerieRPS = ""
                 DataEmissaoRPS = ""
                 RazaoSocialPrestador = ""
                 ' NumeroRPS is not cleared before this call, unlike in the alert loop.
-                Resposta = ErrosRetorno(i, CodErro, OrgErro, InsErro, _
+                Resposta = ErrosRetorno(i, CodErro, Descricao, InscricaoPrestador, _
                             SerieRPS, NumeroRPS, DataEmissaoRPS, RazaoSocialPrestador)
                 If Resposta = 0 Then
-                    MsgBox("Erro : " & CodErro & " - " & OrgErro & " RPS: " & NumeroRPS)
+                    MsgBox("Erro : " & CodErro & " - " & Descricao & " RPS: " & NumeroRPS)
                 End If
             Next
 
@@ -886,19 +884,18 @@ Public Class Form1
             For i = 0 To Alertas - 1
                 ' This also clears NumeroRPS, so an alert that names no receipt shows 0 rather
                 ' than the number from the previous entry.
-                OrgErro = ""
-                InsErro = ""
+                Descricao = ""
+                InscricaoPrestador = ""
                 SerieRPS = ""
                 NumeroRPS = 0
                 DataEmissaoRPS = ""
                 RazaoSocialPrestador = ""
                 ' AlertasRetorno fills the same shape of record as ErrosRetorno. The alert code
-                ' goes into CodErro and the description into OrgErro, and the position is
-                ' zero-based below Alertas.
-                Resposta = AlertasRetorno(i, CodErro, OrgErro, InsErro, _
+                ' goes into CodErro, and the position is zero-based below Alertas.
+                Resposta = AlertasRetorno(i, CodErro, Descricao, InscricaoPrestador, _
                             SerieRPS, NumeroRPS, DataEmissaoRPS, RazaoSocialPrestador)
                 If Resposta = 0 Then
-                    MsgBox("Alerta :" & CodErro & " - " & OrgErro & " RPS: = " & NumeroRPS)
+                    MsgBox("Alerta :" & CodErro & " - " & Descricao & " RPS: = " & NumeroRPS)
                 End If
             Next
 
@@ -906,10 +903,10 @@ Public Class Form1
 
         For i = 0 To QtdNotasProcessadas - 1
 
-            ' The first ByRef output is InscricaoPrestador but lands in InsErro. NrItem is
-            ' zero-based and must stay below QtdNotasProcessadas as returned by ConsultarLote.
+            ' NrItem is zero-based and must stay below QtdNotasProcessadas as returned by
+            ' ConsultarLote.
             Resposta = ConsultarNFSeLote(i, _
-                                        InsErro, _
+                                        InscricaoPrestador, _
                                         NumeroNFe, _
                                         CodigoVerificacao, _
                                         SerieRPS, _
