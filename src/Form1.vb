@@ -196,7 +196,7 @@ Public Class Form1
                                              ByRef QtdNotasProcessadas As Integer, _
                                              ByRef TempoProcessamento As String, _
                                              ByRef ValorTotalServicos As Double, _
-                                             ByRef ValotTotalDeducoes As Double, _
+                                             ByRef ValorTotalDeducoes As Double, _
                                              ByRef Alertas As Integer, _
                                              ByRef Erros As Integer _
                                     ) As Integer

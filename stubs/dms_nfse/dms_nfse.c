@@ -411,7 +411,7 @@ int NfseRetorno(int RetornoItem, BSTR *InscricaoPrestador, int *NumeroNFe, BSTR 
 
 int ConsultarLote(int CodCidade, const char *CPFCNPJRemetente, int NumeroLote, BSTR *Sucesso,
                   BSTR *DataEnvioLote, int *QtdNotasProcessadas, BSTR *TempoProcessamento,
-                  double *ValorTotalServicos, double *ValotTotalDeducoes, int *Alertas, int *Erros)
+                  double *ValorTotalServicos, double *ValorTotalDeducoes, int *Alertas, int *Erros)
 {
     PEDIDO("ConsultarLote")
     I(CodCidade) S(CPFCNPJRemetente) I(NumeroLote)
@@ -421,7 +421,7 @@ int ConsultarLote(int CodCidade, const char *CPFCNPJRemetente, int NumeroLote, B
     *Alertas = contar("ALERTA", 0, NULL);
     *Erros = contar("ERRO", 0, NULL);
     return preencher(0, "siiddss", Sucesso, NULL, QtdNotasProcessadas, ValorTotalServicos,
-                     ValotTotalDeducoes, DataEnvioLote, TempoProcessamento);
+                     ValorTotalDeducoes, DataEnvioLote, TempoProcessamento);
 }
 
 int ConsultarNFSeLote(int NrItem, BSTR *InscricaoPrestador, int *NumeroNFe, BSTR *CodigoVerificacao,
