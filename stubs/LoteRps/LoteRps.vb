@@ -82,8 +82,6 @@ Module LoteRps
                        <%= pedido.<CodCidade> %><%= pedido.<CPFCNPJRemetente> %>
                        <%= pedido.<RazaoSocialRemetente> %><%= pedido.<DocAssinatura> %>
                    </Lote>
-        Dim servicos As Double = 0
-        Dim deducoes As Double = 0
         For Each rps In pedido.<RPS>
             Dim prestador = rps.<InscricaoMunicipalPrestador>.Value
             Dim convertidas = Lotes().<RPS>.Concat(lote.<RPS>) _
@@ -109,11 +107,8 @@ Module LoteRps
             convertida.@CodigoVerificacao = CodigoVerificacao(prestador, nota, rps.<SerieRPS>.Value, _
                                                               rps.<NumeroRPS>.Value, rps.<DataEmissaoRPS>.Value)
             lote.Add(convertida)
-            servicos += Soma(rps.<Item>.<ValorTotal>)
-            deducoes += Soma(convertida.<Deducao>.<ValorDeduzir>)
         Next
-        lote.Add(New XAttribute("ValorTotalServicos", servicos), New XAttribute("ValorTotalDeducoes", deducoes), _
-                 New XAttribute("TempoProcessamento", (DateTime.Now - inicio).ToString("c", Invariante)))
+        lote.Add(New XAttribute("TempoProcessamento", (DateTime.Now - inicio).ToString("c", Invariante)))
         Loja.Root.Add(lote)
         Loja.Save(Arquivo)
         Return Resposta(lote)
@@ -137,11 +132,13 @@ Module LoteRps
     End Function
 
     ''' <summary>
-    ''' A lot's status, then its errors and alerts, then its invoices.
+    ''' A lot's status, with the totals of its invoices' items and deductions, then its errors and
+    ''' alerts, then its invoices.
     ''' </summary>
     Private Function Resposta(ByVal lote As XElement) As String
         Dim texto = Linha("LOTE", If(lote.<Erro>.Any(), "false", "true"), lote.@NumeroLote, lote.<RPS>.Count(), _
-                          lote.@ValorTotalServicos, lote.@ValorTotalDeducoes, lote.@DataEnvioLote, lote.@TempoProcessamento)
+                          Soma(lote.<RPS>.<Item>.<ValorTotal>), Soma(lote.<RPS>.<Deducao>.<ValorDeduzir>), _
+                          lote.@DataEnvioLote, lote.@TempoProcessamento)
         For Each o In lote.Elements().Where(Function(e) e.Name = "Erro" OrElse e.Name = "Alerta")
             texto &= Linha(o.Name.LocalName.ToUpperInvariant(), o.@Codigo, o.@Descricao, o.@InscricaoPrestador, _
                            o.@SerieRPS, o.@NumeroRPS, o.@DataEmissaoRPS, o.@RazaoSocialPrestador)
